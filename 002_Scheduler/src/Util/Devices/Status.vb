@@ -427,7 +427,7 @@ Public Module Status
                         Else
                             'try png file
                             a = a.Replace(".gif", ".png")
-                            If IO.File.Exists(gExePath & "\html\" & a) Then
+                            If IO.File.Exists(FixPath(gExePath & "\html\" & a)) Then
                                 capiStatus.ImageFile = a
                             ElseIf IO.File.Exists(FixPath(gExePath & "/html/images/" & a)) Then
                                 capiStatus.ImageFile = "/images/" & a
