@@ -192,7 +192,7 @@ Public Class clsComPorts
 		Do While (1)
 			Try
 				total_port = 0
-				For p = 0 To MAX_COM_PORTS - 1
+				For p = 0 To MAX_COM_PORTS
 					If ScrComObjects(p).com_open Then
 						Try
 							If Not ScrComObjects(p).sc Is Nothing Then

@@ -1,0 +1,55 @@
+Imports System.Reflection
+Imports Scheduler
+
+Namespace SyvoNia
+    ''' <summary>
+    ''' The start: loads the settings and the configuration database, creates the COM ports, then
+    ''' does the host's part, one request a line on standard input until it ends:
+    '''   com Method arg ...         a public clsComPorts method with its arguments; the last one takes
+    '''                              the rest of the line, and escapes such as \r\n stand for their characters
+    ''' Each answer is the result.
+    ''' </summary>
+    Friend Module Start
+        Friend ComPorts As clsComPorts
+
+        Sub Main()
+            Init()
+            Dim line As String = Console.ReadLine()
+            Do While line IsNot Nothing
+                Console.WriteLine(Handle(line))
+                line = Console.ReadLine()
+            Loop
+            ' The COM port threads run for the life of the program.
+            Environment.Exit(0)
+        End Sub
+
+        Sub Init()
+            SettingsManager.LoadSettings()
+            HSDB.LoadConfig(gConfigFilename)
+            ComPorts = New clsComPorts
+        End Sub
+
+        Function Handle(line As String) As String
+            Try
+                Dim target As Object = ComPorts
+                Dim method As MethodInfo = target.GetType().GetMethod(line.Split(" "c)(1))
+                Dim params() As ParameterInfo = method.GetParameters()
+                Dim args As List(Of String) = line.Split({" "c}, params.Length + 2).Skip(2).ToList()
+                args = args.ConvertAll(AddressOf Text.RegularExpressions.Regex.Unescape)
+                Dim values(params.Length - 1) As Object
+                For i As Integer = 0 To params.Length - 1
+                    If i >= args.Count Then
+                        values(i) = If(params(i).IsOptional, params(i).DefaultValue, Nothing)
+                    ElseIf params(i).ParameterType Is GetType(Byte()) Then
+                        values(i) = Text.Encoding.Default.GetBytes(args(i))
+                    Else
+                        values(i) = CTypeDynamic(args(i), params(i).ParameterType)
+                    End If
+                Next
+                Return "result: " & CStr(method.Invoke(target, values))
+            Catch ex As Exception
+                Return "error: " & If(ex.InnerException, ex).Message
+            End Try
+        End Function
+    End Module
+End Namespace
