@@ -5,13 +5,9 @@ using Scheduler.PageBuilderAndMenu;
 using Scheduler;
 using System.Web;
 
-using HomeSeer.InstallUtil;
 using System.Management;
-using HomeSeer.ExternalAPI.USB.Serial;
 using Scheduler.Classes;
 using System.Security.Principal;
-using HomeSeer.Jui.Views;
-using HomeSeer.Security;
 using System.Security.Cryptography.X509Certificates;
 
 namespace SyvoNia

@@ -13,11 +13,6 @@ namespace SyvoNia
     {
         // output any response to the build form as page commands add aoout the next page to switch to
 
-        bool WIFI_Installed;
-        bool found_gateway;
-        bool found_netmask;
-        bool found_ipaddress;
-
         // Setup Page functions
         public bool PostEmailChange(string varName, string value, bool post)
         {
@@ -348,7 +343,7 @@ namespace SyvoNia
                     {
                         // If no set matched, setfolder is still empty and the copy throws; that
                         // error is swallowed, and the cache message is shown anyway.
-                        My.MyProject.Computer.FileSystem.CopyDirectory(setfolder, dstdir, true);
+                        Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(setfolder, dstdir, true);
                     }
                     catch (Exception ex)
                     {
@@ -661,6 +656,38 @@ namespace SyvoNia
                 INI.WriteFile("ipv4", "address1", temp);
 
                 INI.WriteFile("ipv4", "dns", Global_Vars.gWIFIIPDNS);
+            }
+        }
+
+        private void SaveEthernetSetting(string setting, string value)
+        {
+            // The wired connection's keyfile, written like the Wi-Fi one above from the settings
+            // already set; a name that is not an Ethernet field writes nothing.
+            if (setting != "gEthDHCP" && setting != "gIPAddress" && setting != "gIPSubnetMask" && setting != "gIPGateway" && setting != "gIPDNS")
+            {
+                return;
+            }
+
+            CiniFile INI = new CiniFile();
+
+            INI.INIFile = "/etc/NetworkManager/system-connections/Wired connection 1";
+
+            if (Global_Vars.gEthDHCP)
+            {
+                INI.WriteFile("ipv4", "method", "auto");
+            }
+            else
+            {
+                INI.WriteFile("ipv4", "method", "manual");
+
+                if (setting == "gIPDNS")
+                {
+                    INI.WriteFile("ipv4", "dns", value);
+                }
+                else
+                {
+                    INI.WriteFile("ipv4", "address1", Global_Vars.gIPAddress + ConverMask(Global_Vars.gIPSubnetMask) + "," + Global_Vars.gIPGateway);
+                }
             }
         }
 
