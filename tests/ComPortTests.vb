@@ -44,6 +44,9 @@ Public Class ComPortTests
                 log = Logged(Sub() device.Write("ee" & vbCrLf), "three")
                 Assert.Contains("Script run: lines.vb(""OnLine"",""three"")", log)
                 Assert.Single(log.Split({"Script run"}, StringSplitOptions.None).Skip(1))
+
+                log = Logged(Sub() device.Write("say ""hi""" & vbCrLf), "say")
+                Assert.Contains("Script run: lines.vb(""OnLine"",""say """"hi"""""")", log)
             Finally
                 Run("com CloseComPort 1")
             End Try

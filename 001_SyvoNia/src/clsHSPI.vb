@@ -136,8 +136,10 @@ Public Class clsComPorts
 			Try
 				If sc.mode = 1 Then
 					' mode is terminator
-					sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))
-					str = sc.buffer.ToString
+					SyncLock sc
+						sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))
+						str = sc.buffer.ToString
+					End SyncLock
 					If sc.term <> "" And InStr(1, str, sc.term) <> 0 Then
 						ls = str
 
@@ -159,7 +161,7 @@ Public Class clsComPorts
 
 							If ls <> "" Then
 								If sc.cb_script <> "" Then
-									Trigger.TriggerRunScript(sc.cb_script & "(""" & sc.cb_func & """,""" & ls & """)", True, 1, "", True, "", "", -1, "", Nothing, 0, True)
+									Trigger.TriggerRunScript(sc.cb_script & "(""" & sc.cb_func & """,""" & ls.Replace("""", """""") & """)", True, 1, "", True, "", "", -1, "", Nothing, 0, True)
 								End If
 							End If
 
@@ -168,8 +170,10 @@ Public Class clsComPorts
 					End If
 				Else
 					If sc.cb_script <> "" Then
-						sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))
-						Trigger.TriggerRunScript(sc.cb_script & "(""" & sc.cb_func & """,""" & System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length) & """)", True, 1, "", True, "", "", -1, "", Nothing, 0, True)
+						SyncLock sc
+							sc.buffer.Append(System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length))
+						End SyncLock
+						Trigger.TriggerRunScript(sc.cb_script & "(""" & sc.cb_func & """,""" & System.Text.Encoding.Default.GetString(databuffer, 0, databuffer.Length).Replace("""", """""") & """)", True, 1, "", True, "", "", -1, "", Nothing, 0, True)
 
 					Else
 						SyncLock sc
@@ -233,7 +237,7 @@ Public Class clsComPorts
 			End If
 
 		Catch ex As Exception
-
+			Return "Error: " & ex.Message
 		End Try
 		Return Nothing
 	End Function
@@ -252,12 +256,14 @@ Public Class clsComPorts
 		If port > MAX_COM_PORTS Then Return ""
 		If ScrComObjects(port).sc Is Nothing Then Return ""
 
-		If ScrComObjects(port).sc.buffer.Length > 0 Then
-			ls = ScrComObjects(port).sc.buffer.ToString
-			ScrComObjects(port).sc.buffer.Length = 0
-		Else
-			Return Nothing
-		End If
+		SyncLock ScrComObjects(port).sc
+			If ScrComObjects(port).sc.buffer.Length > 0 Then
+				ls = ScrComObjects(port).sc.buffer.ToString
+				ScrComObjects(port).sc.buffer.Length = 0
+			Else
+				Return Nothing
+			End If
+		End SyncLock
 
 		Return ls
 	End Function
@@ -352,8 +358,8 @@ Public Class clsComPorts
 		If sc Is Nothing Then Exit Sub
 		If Not ScrComObjects(port).com_open Then Exit Sub
 
-		sc.rsobj.Close()
 		sc.port_closing = True
+		sc.rsobj.Close()
 
 		ScrComObjects(port).com_open = False
 	End Sub

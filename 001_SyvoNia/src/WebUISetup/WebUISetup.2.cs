@@ -182,6 +182,7 @@ namespace SyvoNia
             }
             catch (Exception ex)
             {
+                return false;
             }
 
             return true;
@@ -194,8 +195,7 @@ namespace SyvoNia
                 if (post)
                 {
                     // The remote-access service is stopped and restarted with a two-second pause
-                    // so it picks up the new home page title; any error is ignored and true is
-                    // still returned.
+                    // so it picks up the new home page title; an error returns false.
                     Global_Vars2.gPISC_Ref.MyHSStartStop(false);
                     System.Threading.Thread.Sleep(2000);
                     Global_Vars2.gPISC_Ref.MyHSStartStop(true);
@@ -203,6 +203,7 @@ namespace SyvoNia
             }
             catch (Exception ex)
             {
+                return false;
             }
 
             return true;
@@ -341,12 +342,13 @@ namespace SyvoNia
                     }
                     try
                     {
-                        // If no set matched, setfolder is still empty and the copy throws; that
-                        // error is swallowed, and the cache message is shown anyway.
+                        // If no set matched, setfolder is still empty and the copy throws; false
+                        // is returned then, without the cache message.
                         Microsoft.VisualBasic.FileIO.FileSystem.CopyDirectory(setfolder, dstdir, true);
                     }
                     catch (Exception ex)
                     {
+                        return false;
                     }
                     // The copy overwrites the status icons in place under the same file names, so
                     // browsers may keep showing cached images.
@@ -355,6 +357,7 @@ namespace SyvoNia
             }
             catch (Exception ex)
             {
+                return false;
             }
             return true;
         }
@@ -476,11 +479,10 @@ namespace SyvoNia
 
 			switch (varName)
 			{
-				// gWIFIIPDNS is not listed here, so it falls to the default case and depends on
-				// WIFI_Installed rather than the DHCP setting.
 				case "gWIFIIPAddress":
 				case "gWIFIIPSubnetMask":
 				case "gWIFIIPGateway":
+				case "gWIFIIPDNS":
 
 					if (Global_Vars.gWIFIDHCP)
 					{
@@ -494,7 +496,7 @@ namespace SyvoNia
 					break;
 
 				default:
-					// All WIFI fields other than the three static address fields are enabled only
+					// All WIFI fields other than the four static fields are enabled only
 					// when WIFI_Installed is true.
 					if (WIFI_Installed)
 					{
@@ -577,8 +579,7 @@ namespace SyvoNia
 
             switch (varName)
             {
-                // With Ethernet DHCP on, all four static fields, including DNS, are disabled; the
-                // WIFI handler disables only three.
+                // With Ethernet DHCP on, all four static fields, including DNS, are disabled.
                 case "gIPAddress":
                 case "gIPSubnetMask":
                 case "gIPGateway":
@@ -651,6 +652,8 @@ namespace SyvoNia
                 { temp = temp + "/16"; }
                 else if (MASK == "255.0.0.0")
                 { temp = temp + "/8"; }
+                else
+                { temp = temp + ConverMask(MASK); }
 
                 temp = temp + "," + Global_Vars.gWIFIIPGateway;
                 INI.WriteFile("ipv4", "address1", temp);
