@@ -30,7 +30,7 @@ Public Class CiniFileTests
     End Sub
 
     <Fact>
-    Sub DeleteClearAndAnEmptyValueRemoveSettings()
+    Sub SettingsAreAddedAndRemoved()
         Dim ini As CiniFile = OpenIni("c.ini")
         ini.WriteFile("S", "A", "1")
         ini.WriteFile("S", "B", "2")
@@ -40,8 +40,10 @@ Public Class CiniFileTests
         ini.DeleteSetting("S", "A")
         ini.WriteFile("S", "B", "")
         ini.ClearSection("T")
+        ini.AddSetting("S", "C")
+        ini.AddSetting("S", "E")
 
-        Assert.Equal({"C=3"}, OpenIni("c.ini").GetSection("S"))
+        Assert.Equal({"C=3", "E="}, OpenIni("c.ini").GetSection("S"))
         Assert.Empty(OpenIni("c.ini").GetSection("T"))
         Assert.DoesNotContain("[T]", File.ReadAllText(Path.Combine(Folder, "c.ini")))
     End Sub

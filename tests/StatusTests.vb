@@ -79,6 +79,7 @@ Public Class StatusTests
     Sub AVersion4DeviceTakesItsStatusFromItsFeature()
         Dim status As CAPI.CAPIStatus = GetCapiStatus(Lamp(100, 4))
         Assert.Equal({"On", "/images/on.png", "100"}, {status.Status, status.ImageFile, status.Value.ToString()})
+        Assert.Equal("/images/HomeSeer/status/on.gif", GetCapiStatus(New DeviceClass With {.Version = 4, .HSdevString = "<IMG src='/images/HomeSeer/status/on.gif'>"}).ImageFile)
 
         Dim thermometer As New DeviceClass With {.Version = 4, .HSdevValue = 2254}
         thermometer.VSPairs.Add(New VSVGPairs.VSPair With {.PairType = VSVGPairs.VSVGPairType.Range, .RangeStart = 0, .RangeEnd = 10000,

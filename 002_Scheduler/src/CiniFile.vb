@@ -333,15 +333,15 @@ Public Class CiniFile
                 Else
                     MySettings = New OrderedDictionary
                 End If
-                line = MySettings.Item(settingName.ToLower)
+                line = MySettings.Item(settingName.ToLower.Trim)
                 If line IsNot Nothing Then
-                    If settingValue = "" Then
+                    If settingValue IsNot Nothing AndAlso settingValue = "" Then
                         MySettings.Remove(settingName.ToLower.Trim)
-                    Else
+                    ElseIf settingValue IsNot Nothing Then
                         MySettings.Item(settingName.ToLower.Trim) = settingName & Chr(2) & settingValue
                     End If
                 Else
-                    If settingValue <> "" Then
+                    If settingValue <> "" OrElse settingValue Is Nothing Then
                         line = settingName & Chr(2) & settingValue
                         MySettings.Add(settingName.ToLower.Trim, line)
                         If Not AllSections.Contains(sectionName.ToLower.Trim) Then
@@ -377,7 +377,7 @@ Public Class CiniFile
                 If AllSectionsKeyPairs.Contains(sectionName.ToLower) Then
                     MySettings = AllSectionsKeyPairs.Item(sectionName.ToLower)
 
-                    If MySettings.Contains(settingName.ToLower) Then
+                    If MySettings.Contains(settingName.Trim.ToLower) Then
                         MySettings.Remove(settingName.Trim.ToLower)
                         SettingFound = True
                     End If

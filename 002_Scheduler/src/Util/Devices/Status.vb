@@ -75,9 +75,8 @@ Public Module Status
                 capiStatus.StatusHTML = ""
             End If
 
-            ' The HTML is lowercased here, so an image path taken from it comes back lowercase.
-            Dim imgname = capiStatus.StatusHTML.Trim().ToLower()
-            If imgname.StartsWith("<img") Then
+            Dim imgname = capiStatus.StatusHTML.Trim()
+            If imgname.ToLower.StartsWith("<img") Then
                 ' Parse out the source of the image
                 Dim p As Integer = InStr(imgname.ToLower, "src=")
                 If p >= 1 Then    'we probably have an image, get the length
