@@ -218,7 +218,7 @@ namespace SyvoNia
                 {
                     // A null value and a blank value are checked separately so that value.Trim()
                     // below is never called on null.
-                    if ((value == null))
+                    if (value == null)
                     {
                         pageCommands.Add("popmessage", "A configuration database file must be chosen.");
                         ReturnValue = false;
@@ -321,12 +321,10 @@ namespace SyvoNia
                         var fa = Directory.GetFiles(dir);
                         foreach (var f in fa)
                         {
-                            // The null-coalescing operators have no effect here because neither
-                            // side can be null.
-                            if ((Path.GetFileName(f) ?? "") == ("setname.txt" ?? ""))
+                            if (Path.GetFileName(f) == "setname.txt")
                             {
                                 var setname = File.ReadAllText(f);
-                                if ((setname ?? "") != "" && (setname.ToLower() ?? "") == (value.ToLower() ?? ""))
+                                if (setname != "" && setname.ToLower() == value.ToLower())
                                 {
                                     setfolder = dir;
                                     break;
@@ -364,8 +362,7 @@ namespace SyvoNia
 
         public bool PostTunnelServerSetChanged(string varName, string value, bool post)
         {
-            bool ReturnValue = true;
-            return ReturnValue;
+            return true;
         }
 
         // Time Zone
@@ -609,14 +606,11 @@ namespace SyvoNia
 
         private void SaveWIFIIPSetting(string setting, string value)
         {
-            string Inifile;
-            Inifile = "/etc/NetworkManager/system-connections/Wi-Fi connection 1";
-
             // Each WriteFile call updates one key in the NetworkManager connection file named
-            // above; keys not written here are left unchanged.
+            // below; keys not written here are left unchanged.
             CiniFile INI = new CiniFile();
 
-            INI.INIFile = Inifile;
+            INI.INIFile = "/etc/NetworkManager/system-connections/Wi-Fi connection 1";
 
             // The SSID and passphrase are rewritten only when both are non-empty, so clearing
             // either one leaves the old wireless credentials in the file.
@@ -641,8 +635,7 @@ namespace SyvoNia
 
                 var MASK = Global_Vars.gWIFIIPSubnetMask;
 
-                string temp;
-                temp = Global_Vars.gWIFIIPAddress;
+                string temp = Global_Vars.gWIFIIPAddress;
 
                 if (MASK == "255.255.255.255")
                 { temp = temp + "/32"; }
@@ -694,144 +687,141 @@ namespace SyvoNia
             }
         }
 
-        private string ConverMask(object subnetmask)
+        private string ConverMask(string subnetmask)
         {
             string ReturnValue = "";
             try
             {
-                var MASK = subnetmask;
-
-                // ConditionalCompareObjectEqual uses Visual Basic comparison with binary text
-                // matching, so the mask must match exactly, with no extra spaces.
-                if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.255.255", false))
+                // The mask must match exactly, with no extra spaces.
+                if (subnetmask == "255.255.255.255")
                 {
                     ReturnValue = "/32";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.255.254", false))
+                else if (subnetmask == "255.255.255.254")
                 {
                     ReturnValue = "/31";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.255.252", false))
+                else if (subnetmask == "255.255.255.252")
                 {
                     ReturnValue = "/30";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.255.248", false))
+                else if (subnetmask == "255.255.255.248")
                 {
                     ReturnValue = "/29";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.255.240", false))
+                else if (subnetmask == "255.255.255.240")
                 {
                     ReturnValue = "/28";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.255.224", false))
+                else if (subnetmask == "255.255.255.224")
                 {
                     ReturnValue = "/27";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.255.192", false))
+                else if (subnetmask == "255.255.255.192")
                 {
                     ReturnValue = "/26";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.255.128", false))
+                else if (subnetmask == "255.255.255.128")
                 {
                     ReturnValue = "/25";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.255.0", false))
+                else if (subnetmask == "255.255.255.0")
                 {
                     ReturnValue = "/24";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.254.0", false))
+                else if (subnetmask == "255.255.254.0")
                 {
                     ReturnValue = "/23";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.252.0", false))
+                else if (subnetmask == "255.255.252.0")
                 {
                     ReturnValue = "/22";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.248.0", false))
+                else if (subnetmask == "255.255.248.0")
                 {
                     ReturnValue = "/21";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.240.0", false))
+                else if (subnetmask == "255.255.240.0")
                 {
                     ReturnValue = "/20";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.224.0", false))
+                else if (subnetmask == "255.255.224.0")
                 {
                     ReturnValue = "/19";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.192.0", false))
+                else if (subnetmask == "255.255.192.0")
                 {
                     ReturnValue = "/18";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.128.0", false))
+                else if (subnetmask == "255.255.128.0")
                 {
                     ReturnValue = "/17";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.255.0.0", false))
+                else if (subnetmask == "255.255.0.0")
                 {
                     ReturnValue = "/16";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.254.0.0", false))
+                else if (subnetmask == "255.254.0.0")
                 {
                     ReturnValue = "/15";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.252.0.0", false))
+                else if (subnetmask == "255.252.0.0")
                 {
                     ReturnValue = "/14";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.248.0.0", false))
+                else if (subnetmask == "255.248.0.0")
                 {
                     ReturnValue = "/13";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.240.0.0", false))
+                else if (subnetmask == "255.240.0.0")
                 {
                     ReturnValue = "/12";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.224.0.0", false))
+                else if (subnetmask == "255.224.0.0")
                 {
                     ReturnValue = "/11";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.192.0.0", false))
+                else if (subnetmask == "255.192.0.0")
                 {
                     ReturnValue = "/10";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.128.0.0", false))
+                else if (subnetmask == "255.128.0.0")
                 {
                     ReturnValue = "/9";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "255.0.0.0", false))
+                else if (subnetmask == "255.0.0.0")
                 {
                     ReturnValue = "/8";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "254.0.0.0", false))
+                else if (subnetmask == "254.0.0.0")
                 {
                     ReturnValue = "/7";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "252.0.0.0", false))
+                else if (subnetmask == "252.0.0.0")
                 {
                     ReturnValue = "/6";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "248.0.0.0", false))
+                else if (subnetmask == "248.0.0.0")
                 {
                     ReturnValue = "/5";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "240.0.0.0", false))
+                else if (subnetmask == "240.0.0.0")
                 {
                     ReturnValue = "/4";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "224.0.0.0", false))
+                else if (subnetmask == "224.0.0.0")
                 {
                     ReturnValue = "/3";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "192.0.0.0", false))
+                else if (subnetmask == "192.0.0.0")
                 {
                     ReturnValue = "/2";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "128.0.0.0", false))
+                else if (subnetmask == "128.0.0.0")
                 {
                     ReturnValue = "/1";
                 }
-                else if (Operators.ConditionalCompareObjectEqual(MASK, "0.0.0.0", false))
+                else if (subnetmask == "0.0.0.0")
                 {
                     ReturnValue = "/0";
                 }
