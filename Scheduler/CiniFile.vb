@@ -102,11 +102,11 @@ Public Class CiniFile
                     Do
                         Try
                             Dim fs As FileStream = New FileStream(strInI, FileMode.Open, FileAccess.Read, FileShare.Read)
-                            Dim wr As StreamReader
-                            wr = New StreamReader(fs)
+                            Dim reader As StreamReader
+                            reader = New StreamReader(fs)
 
-                            sData = wr.ReadToEnd()
-                            wr.Close()
+                            sData = reader.ReadToEnd()
+                            reader.Close()
                             fs.Close()
                             Exit Do
                         Catch ex As Exception
@@ -412,7 +412,7 @@ Public Class CiniFile
 
 
     Private Sub SaveSettings()
-        Dim session As String = ""
+        Dim section As String = ""
         Dim key As String = ""
         Dim value As String = ""
         Dim sValue As String
@@ -429,12 +429,12 @@ Public Class CiniFile
                 End If
 
                 For Each Sectdict As DictionaryEntry In AllSections
-                    session = Sectdict.Value
-                    s.Append("[" & session & "]" & ControlChars.CrLf)
-                    session = session.ToLower
+                    section = Sectdict.Value
+                    s.Append("[" & section & "]" & ControlChars.CrLf)
+                    section = section.ToLower
 
-                    If AllSectionsKeyPairs.Contains(session) Then
-                        MySettings = AllSectionsKeyPairs.Item(session)
+                    If AllSectionsKeyPairs.Contains(section) Then
+                        MySettings = AllSectionsKeyPairs.Item(section)
 
                         For Each pair As DictionaryEntry In MySettings
                             sValue = pair.Value

@@ -114,7 +114,7 @@ Public Module CryptoAPI
         Return data ' the data is returned unchanged
     End Function
 
-    Private Sub HandleError(Error_Renamed As String)
+    Private Sub HandleError(ErrorText As String)
     End Sub
 
     Private Function ByteToStr(ByRef ByteArray() As Byte, lLength As Integer) As String

@@ -502,9 +502,7 @@ endsub:
     Friend Function GetStatusImagePath(dv As Classes.DeviceClass) As String
         If dv.InvalidValue Then Return "/images/HomeSeer/status/unknown.png"
 
-        Dim path As String = dv.VGPairs.GetGraphic(dv.HSdevValue)
-
-        Return path
+        Return dv.VGPairs.GetGraphic(dv.HSdevValue)
     End Function
 
     ''' <summary>
